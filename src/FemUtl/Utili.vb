@@ -4,7 +4,7 @@ Imports NormeBex.matrici
 
 Namespace FemUtl
 
-Module Utili
+Public Module Utili
     ' =========================================================
     ' Impostazioni fisse
     Const TITOLOPROG As String = "FEM 2D - UTILITA'"

@@ -3,7 +3,7 @@ Imports NormeBex.generali.general
 Imports NormeBex.matrici.Matrici_cond
 
 Namespace MatUli
-Module Matrici_ulisse_cond
+Public Module Matrici_ulisse_cond
     ''' <summary>
     ''' Threshold below which a pivot, or a diagonal entry of U in the LU inverse, counts as zero.
     ''' </summary>
