@@ -114,7 +114,7 @@ Public Class LegStr
 
         Try
             'apertura file su unita STR 
-            Using filenum As New IO.StreamReader(dirlav & "\struttur.str")
+            Using filenum As New IO.StreamReader(dirlav & "\" & nomfil)
 
                 stringa = filenum.ReadLine()
                 ' The release text is whatever comes before "release", minus one separator
@@ -577,12 +577,12 @@ Public Class LegStr
             d2(1) = -1
             d2(2) = 0
         Else
-            ' d2 comes from the horizontal projection of d and from d, so it is perpendicular to
-            ' both.
-            temp(0) = d(0)
-            temp(1) = d(1)
-            temp(2) = 0
-            NormeBex.v3d.VettoriSpazio_cond.ProdottoVettorialeSpazio(temp, d, d2)
+            ' d2 is d x Z, horizontal and perpendicular to d: (0,-1,0) for a member along +x, and
+            ' the vertical case's direction as a member nears vertical.
+            temp(0) = 0
+            temp(1) = 0
+            temp(2) = 1
+            NormeBex.v3d.VettoriSpazio_cond.ProdottoVettorialeSpazio(d, temp, d2)
 
         End If
 
