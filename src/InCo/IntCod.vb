@@ -69,7 +69,7 @@ Public Class IntCod
                         Continue For
                     End If
                     GoTo 60
-50:                 If l1 > 11 AndAlso Left(t1, 3) = "if " Then
+50:                 If l1 > 10 AndAlso Left(t1, 3) = "if " Then
                         ' comando di test
                         Dim p2 As Integer = InStr(t1, "then")
                         ' "then" must be at position 8 or later, the minimum for "if a=b then".
@@ -148,14 +148,15 @@ Public Class IntCod
         OP = 0
         p1 = InStr(testo, ">=")
         If p1 > 0 Then p2 = p1 + 1 : OP = 1
-        p1 = InStr(testo, "<=")
-        If p1 > 0 Then p2 = p1 + 1 : OP = 2
-        p1 = InStr(testo, ">")
-        If p1 > 0 Then p2 = p1 : OP = 3
-        p1 = InStr(testo, "<")
-        If p1 > 0 Then p2 = p1 : OP = 4
-        p1 = InStr(testo, "=")
-        If p1 > 0 Then p2 = p1 : OP = 5
+        ' The first operator found is kept, the two-character ones before the one-character ones.
+        If OP = 0 Then p1 = InStr(testo, "<=")
+        If OP = 0 And p1 > 0 Then p2 = p1 + 1 : OP = 2
+        If OP = 0 Then p1 = InStr(testo, ">")
+        If OP = 0 And p1 > 0 Then p2 = p1 : OP = 3
+        If OP = 0 Then p1 = InStr(testo, "<")
+        If OP = 0 And p1 > 0 Then p2 = p1 : OP = 4
+        If OP = 0 Then p1 = InStr(testo, "=")
+        If OP = 0 And p1 > 0 Then p2 = p1 : OP = 5
         ' Fails when no operator was found or nothing follows it.
         If OP = 0 Or p2 > Len(testo) - 1 Or p1 < 2 Then
             MsgBox("Errore:" & Chr(13) & testo, 48, "Valutazione test")
@@ -223,35 +224,24 @@ Public Class IntCod
         Dim p1, p2, p3, p4 As Integer
         Dim faida As Double
         sostituisci_stringa(testo, t1, t2, 0, 0, 0)
-        For p1 = 0 To DIM003
-            ' Cerca l'ultima parentesi aperta e la prima chiusa
-            p3 = ultimaricorrenza_(testo, "(")
-            p4 = InStr(testo, ")")
-            ' An unmatched "(" or ")" is an error.
-            If p3 = 0 And p4 <> 0 Or p3 <> 0 And p4 = 0 Then GoTo 98
-            If p3 = 0 Then Exit For
-            ' Empty "()" or a ")" before the last "(" is an error.
-            If p4 <= p3 + 1 Then GoTo 98
-            t2 = Mid(testo, p3 + 1, p4 - p3 - 1)
-            If InStr(t2, "vr(") > 0 Then
-                For p2 = 0 To (va1_numero - 1)
-                    t1 = "vr(" & va1_nome(p2) & ")"
-                    t3 = va1_valore(p2)
-                    sostituisci_stringa(t2, t1, t3, 0, 0, 0)
-                Next
-                If InStr(t2, "vr(") > 0 Then
-                    ritorno = 0
-                    MsgBox("Errore: variabile non trovata." & Chr(13) & testo, 48, "Valuta espressione")
-                    Return 0
-                End If
+        ' Every vr(name) is replaced by the variable's value before the groups are evaluated.
+        If InStr(testo, "vr(") > 0 Then
+            For p2 = 0 To (va1_numero - 1)
+                t1 = "vr(" & va1_nome(p2) & ")"
+                t3 = va1_valore(p2)
+                sostituisci_stringa(testo, t1, t3, 0, 0, 0)
+            Next
+            If InStr(testo, "vr(") > 0 Then
+                ritorno = 0
+                MsgBox("Errore: variabile non trovata." & Chr(13) & testo, 48, "Valuta espressione")
+                Return 0
             End If
-            ' Replaces the group with its bare contents.
-            testo = Left(testo, p3 - 1) & t2 & Right(testo, Len(testo) - p4)
-        Next
+        End If
         For p1 = 0 To DIM003
-            ' Cerca l'ultima parentesi aperta e la prima chiusa
+            ' Cerca l'ultima parentesi aperta e la prima chiusa dopo di essa
             p3 = ultimaricorrenza_(testo, "(")
-            p4 = InStr(testo, ")")
+            p4 = InStr(p3 + 1, testo, ")")
+            ' An unmatched "(" or ")" is an error.
             If p3 = 0 And p4 <> 0 Or p3 <> 0 And p4 = 0 Then GoTo 98
             If p3 = 0 Then Exit For
             If p4 <= p3 + 1 Then GoTo 98
@@ -505,9 +495,9 @@ Public Class IntCod
         If t1 <> "as" Then GoTo 90
         t1 = Valore_(t0, " ")
         If t1 = "integer" Then
-            va1_tipo(va1_numero) = 1
-        ElseIf t1 = "double" Then
             va1_tipo(va1_numero) = 0
+        ElseIf t1 = "double" Then
+            va1_tipo(va1_numero) = 1
         Else
             GoTo 90
         End If
