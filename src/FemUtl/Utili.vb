@@ -240,7 +240,7 @@ Public Module Utili
         Dim I As Integer
         Dim l As String
         l = ""
-        If PunAst < 0 Or PunAst > f2d.fem_nast - 1 Then Return ""
+        If PunAst < 1 Or PunAst > f2d.fem_nast Then Return ""
         l = CarSep & "PunAst=" & PunAst
         l = l & CarSep & "n1=" & f2d.fem_ast(PunAst, 0)
         l = l & CarSep & "n2=" & f2d.fem_ast(PunAst, 1)
@@ -706,11 +706,11 @@ Public Module Utili
         InfoDaAgg = Trim(InfoDaAgg)
         If InfoDaAgg.Length = 0 Then Return InfoEsistente
 
-        ' The dropped trailing "|" is replaced by the leading "|" of the new entry.
-        If InfoEsistente.Length > 0 Then InfoEsistente = Left(InfoEsistente, InfoEsistente.Length - 1)
         If Left(InfoDaAgg, 1) <> "|" Then InfoDaAgg = "|" & InfoDaAgg
         If Right(InfoDaAgg, 1) <> "|" Then InfoDaAgg = InfoDaAgg & "|"
         If InStr(InfoEsistente, InfoDaAgg) > 0 Then Return InfoEsistente
+        ' The dropped trailing "|" is replaced by the leading "|" of the new entry.
+        If InfoEsistente.Length > 0 Then InfoEsistente = Left(InfoEsistente, InfoEsistente.Length - 1)
         InfoEsistente = InfoEsistente & InfoDaAgg
         Return InfoEsistente
     End Function
