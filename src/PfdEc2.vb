@@ -725,6 +725,9 @@ Public Class PfdEc2
             ElseIf npnt_ec2 = 0 Then ' N nel baricentro
                 sol0(1) = solage_ec2(1) - solage_ec2(3) * ybcls_ec2
                 sol0(2) = solage_ec2(2) - solage_ec2(3) * zbcls_ec2
+            ElseIf npnt_ec2 = 3 Then ' N nell'origine degli assi utente: momenti non spostati
+                sol0(1) = solage_ec2(1)
+                sol0(2) = solage_ec2(2)
             End If
             sol0(3) = solage_ec2(3)
             ' Uniaxial bending: no moment about the second axis is sought.
