@@ -86,7 +86,7 @@ Public Module VettoriSpazio_cond
     Public Function IntersezioneSegmentoPiano_(ByVal x1 As Double, ByVal y1 As Double, ByVal z1 As Double,
                                              ByVal x2 As Double, ByVal Y2 As Double, ByVal z2 As Double,
                                              ByVal a As Double, ByVal b As Double, ByVal c As Double, ByVal d As Double,
-                                             ByVal xInt As Double, ByVal yInt As Double, ByVal zInt As Double) As Integer
+                                             ByRef xInt As Double, ByRef yInt As Double, ByRef zInt As Double) As Integer
         'ritorno = 0
         'punto su retta parallela al piano
         'ritorno = -1
