@@ -250,6 +250,12 @@ Public Class FemTests
         f.fem_progre(1, 250, x, y)
         Assert.AreEqual({250.0, 0.0}, {x, y})
         Assert.AreEqual(Math.Sqrt(punta ^ 2 + f.fem_X(3) ^ 2), Utili.MassimoSpostamentoNodale_(f), 0.0000001)
+        ' The fixed end reacts against the loads; at the loaded free end the nodal loads cancel.
+        Dim rv(3) As Double
+        f.fem_reazioni(rv, 1)
+        Assert.AreEqual({1000 * 500.0, -1000.0, -5000.0}, rv.Skip(1).Select(Function(v) Math.Round(v, 6)).ToArray())
+        f.fem_reazioni(rv, 2, 1)
+        Assert.AreEqual({0.0, 0.0, 0.0}, rv.Skip(1).Select(Function(v) Math.Round(v, 6) + 0.0).ToArray())
     End Sub
 
     <Test>

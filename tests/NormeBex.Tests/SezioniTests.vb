@@ -51,6 +51,10 @@ Public Class SezioniTests
         ' The tension bar is still elastic; the force is stress times area.
         Assert.AreEqual(2050000 * p.Ec2_EpselaFerro_(1), p.Ec2_SigmaFerro_(1), 0.000001)
         Assert.AreEqual(10 * p.Ec2_SigmaFerro_(1), p.Ec2_ForzaFerro_(1), 0.000001)
+        Dim pc, pv As Integer
+        Assert.AreEqual({46.0, 4.0}, {p.Utl_ymaxfer_(), p.Utl_yminfer_()})
+        Assert.AreEqual({50.0, 0.0, 15.0, -15.0}, {p.Utl_ymaxver_(), p.Utl_yminver_(0, pc, pv), p.Utl_zmaxver_(), p.Utl_zminver_()})
+        Assert.AreEqual({0, 2}, {pc, pv})
         Dim r As Integer
         Assert.AreEqual(-0.002 * (1 - Math.Sqrt(0.5)), p.Utl_EpsilonDaSigma_(-FCD / 2, 0, r), 0.000000001)
         Assert.AreEqual(FYD / 2 / 2050000, p.Utl_EpsilonDaSigma_(FYD / 2, 1, r), 0.000000001)
