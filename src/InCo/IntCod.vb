@@ -246,19 +246,6 @@ Public Class IntCod
             If p3 = 0 Then Exit For
             If p4 <= p3 + 1 Then GoTo 98
             t2 = Mid(testo, p3 + 1, p4 - p3 - 1) ' t2 = testo tra parentesi
-            If InStr(t2, "vr(") > 0 Then
-                ' sostituisce gli eventuali valori nella parentesi
-                For p2 = 0 To (va1_numero - 1)
-                    t1 = "vr(" & va1_nome(p2) & ")"
-                    t3 = va1_valore(p2)
-                    sostituisci_stringa(t2, t1, t3, 0, 0, 0)
-                Next
-                If InStr(t2, "vr(") > 0 Then
-                    ritorno = 0
-                    MsgBox("Errore: variabile non trovata." & Chr(13) & testo, 48, "Valuta espressione")
-                    Return 0
-                End If
-            End If
             ' pulisce il testo dalle parentesi e dice ipotesi che al v'interno ci siano solo numeri
             faida = valutaEsprNumerisecchi_(t2, ritorno)
             If ritorno = 0 Then Return 0

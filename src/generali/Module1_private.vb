@@ -5,9 +5,7 @@ Namespace generali
 Friend Module Module1_private
 
     Public Sub scambio(ByRef a As Double, ByRef b As Double)
-        Dim c As Double = a
-        a = b
-        b = c
+        scambio_double(a, b)
     End Sub
 
     Public Sub scambio_double(ByRef a As Double, ByRef b As Double)
