@@ -186,7 +186,7 @@ Public Module Matrici_ulisse_cond
 
     End Sub
     ''' <summary>
-    ''' Inverse from the LU factors as U⁻¹ · L⁻¹, with the recorded row swaps applied afterwards.
+    ''' Inverse from the LU factors as U⁻¹ · L⁻¹ · P, the row swaps taken in the solve's order.
     ''' Indices are 0-based here, whatever pi the factorization used. y and z are workspaces. The
     ''' clearing call treats mf_nr as an inclusive index, so they need indices up to mf_nr.
     ''' </summary>
@@ -200,12 +200,17 @@ Public Module Matrici_ulisse_cond
         Matrice_azzeramatrice_double(y, mf_nr, mf_nr, 0)
         For j = 0 To mf_nr - 1
             y(j, j) = 1
-            For i = j + 1 To mf_nr - 1
-                For k = j To i - 1
-                    y(i, j) = y(i, j) - mf_UL(i, k) * y(k, j)
-                Next k
-            Next i
         Next j
+        ' y = L⁻¹ · P, built as the solve does: for each step k, rows k and mf_P(k) are swapped,
+        ' then the rows below k are reduced with the multipliers of column k.
+        For k = 0 To mf_nr - 2
+            For j = 0 To mf_nr - 1
+                scambio_double(y(mf_P(k), j), y(k, j))
+                For i = k + 1 To mf_nr - 1
+                    y(i, j) = y(i, j) - mf_UL(i, k) * y(k, j)
+                Next i
+            Next j
+        Next k
 
         Matrice_azzeramatrice_double(z, mf_nr, mf_nr, 0)
         For j = 0 To mf_nr - 1
@@ -226,13 +231,6 @@ Public Module Matrici_ulisse_cond
         Next j
 
         matrice_prodottodimatriciquadrate(z, y, mf_Ainv, mf_nr)
-
-        ' Swaps rows j and mf_P(j) of the product, for j in ascending order.
-        For j = 0 To mf_nr - 2
-            For i = 0 To mf_nr - 1
-                scambio_double(mf_Ainv(mf_P(j), i), mf_Ainv(j, i))
-            Next i
-        Next j
 
     End Sub
     ''' <summary>

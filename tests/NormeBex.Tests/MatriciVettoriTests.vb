@@ -116,6 +116,18 @@ Public Class MatriciVettoriTests
         matrice_inversadalu(ul, p, 3, inv, y, z, r)
         Assert.AreEqual(1, r)
         Assert.AreEqual(Identita, PerA3(inv, 0))
+        ' Pivots from rows 1 and 2: swaps at both steps.
+        Dim b As Double(,) = {{1, 1, 0}, {4, 3, 0}, {2, 0, 2}}, invb(2, 2) As Double
+        matrice_fattor_lu(0, b, ul, p, 3, r)
+        matrice_inversadalu(ul, p, 3, inv, y, z, r)
+        Assert.AreEqual({1, 2}, {p(0), p(1)})
+        For i As Integer = 0 To 2
+            For j As Integer = 0 To 2
+                For k As Integer = 0 To 2 : invb(i, j) += inv(i, k) * b(k, j) : Next
+                invb(i, j) = Math.Round(invb(i, j), 9) + 0.0
+            Next
+        Next
+        Assert.AreEqual(Identita, invb)
         Dim esatta(2, 2), xk(2, 2), x0(2, 2), rr(2, 2) As Double
         Matrice_inversa3_(A3, esatta)
         For i As Integer = 0 To 2
