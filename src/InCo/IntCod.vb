@@ -340,8 +340,9 @@ Public Class IntCod
         For p1 = 1 To Len(testo)
             ' elimina le "e" preceduta da un numero
             If Mid(testo, p1, 1) = "*" Or Mid(testo, p1, 1) = "/" Or Mid(testo, p1, 1) = "+" Or Mid(testo, p1, 1) = "-" Then
-                ' A + or - right after "e" is an exponent sign, so "1e-5" stays one number.
-                If p1 = 1 OrElse Mid(testo, p1 - 1, 1) <> "e" Then
+                ' A + or - right after "e" is an exponent sign, so "1e-5" stays one number, and
+                ' one right after another operator is the sign of the number after it, as in "2*-5".
+                If p1 = 1 OrElse InStr("e+-*/", Mid(testo, p1 - 1, 1)) = 0 Then
                     agg_indice(poscoe, DIM004 - 1, "numero massimo di operatori (" & testo & ")", ritorno, 1)
                     If ritorno = 0 Then Return 0
                     poscoe_(poscoe - 1) = p1

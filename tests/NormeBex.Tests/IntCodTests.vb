@@ -28,6 +28,7 @@ Public Class IntCodTests
             "dim m as double", "if vr(a)<8 then", "m = 1", "else", "m = 2", "end if",
             "dim e as double", "if 1=1 then", "e = 7", "end if",
             "if 1=2 then", "e = 8", "end if",
+            "dim s as double", "s = vr(k)*(0-vr(a))",
             "Exit Sub", "e = 99"))
         Assert.IsEmpty(Dialoghi.Visti())
         Assert.AreEqual(9.0, Valore(ic, "a"))
@@ -35,6 +36,7 @@ Public Class IntCodTests
         Assert.AreEqual(1.0, Valore(ic, "n"))
         Assert.AreEqual(2.0, Valore(ic, "m"))
         Assert.AreEqual(7.0, Valore(ic, "e"))
+        Assert.AreEqual(-27.0, Valore(ic, "s"))
         Assert.AreEqual({1, 0, 1}, {ic.va1_tipo(ic.punvar_("a")), ic.va1_tipo(ic.punvar_("n")), ic.va1_tipo(ic.punvar_("k"))})
         Assert.AreEqual({0, 1}, {ic.va1_lettur(ic.punvar_("a")), ic.va1_lettur(ic.punvar_("k"))})
     End Sub
@@ -51,6 +53,11 @@ Public Class IntCodTests
         Assert.AreEqual(-10.0, ic.valutaespressione_("2-3*4", r))
         Assert.AreEqual(2.0, ic.valutaespressione_("8/2/2", r))
         Assert.AreEqual(1.0, ic.valutaespressione_("math.round(math.sin(math.pi/2))", r))
+        ic.DimVariabileDiretta("n", -2, r)
+        Assert.AreEqual(-10.0, ic.valutaespressione_("2*(0-5)", r))
+        Assert.AreEqual(-8.0, ic.valutaespressione_("vr(b)*vr(n)", r))
+        Assert.AreEqual(5.0, ic.valutaespressione_("3-vr(n)", r))
+        Assert.AreEqual(-4.0, ic.valutaespressione_("8/vr(n)", r))
         Assert.AreEqual(1, r)
     End Sub
 
