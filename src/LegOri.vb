@@ -41,7 +41,7 @@ Public Class LegOri
                     strlett = file1.ReadLine
 
                     ' angolo
-                    angolo_ori(i) = CType(strlett, Integer)
+                    angolo_ori(i) = CType(strlett, Double)
 
                 Next
                 file1.Close()

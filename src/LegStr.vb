@@ -135,7 +135,7 @@ Public Class LegStr
                     Else
                         ritorno = 0
                         filenum.Close()
-                        MsgBox("Rilevata release precedente alla 4.01 :" & vbCr & "occorre aprire e risalvare la struttura dall'AMBIENTE GRAFICO (DOL3D).", MsgBoxStyle.Exclamation, TITOLOPROG)
+                        If (visualizzaerrore = 1) Then MsgBox("Rilevata release precedente alla 4.01 :" & vbCr & "occorre aprire e risalvare la struttura dall'AMBIENTE GRAFICO (DOL3D).", MsgBoxStyle.Exclamation, TITOLOPROG)
                         Exit Sub
                     End If
 

@@ -103,6 +103,8 @@ Public Class SalvaGrb
         DP1007 = MaxFerri
         DP1008 = MaxVertFerro
         DP1009 = MaxQuot
+        'livelli
+        ReDim des_liv(DP1001)
         'coordinate
         ReDim x_coor(DP1002)
         ReDim y_coor(DP1002)
@@ -328,7 +330,9 @@ Public Class SalvaGrb
         num_ripet_fer(num_fer - 1) = NroRipet
         p_livello_fer(num_fer - 1) = PunLiv
         p_cooIniz_fer(num_fer - 1) = dp2_puntacoordinata_(x0, y0, ritorno)
+        ' A full coordinate table gives the slot back, so no bar without a start is written.
         If ritorno = 0 Then
+            num_fer = num_fer - 1
             Exit Function
         End If
         ' A new bar starts with no vertices; dp2_aggiungitrattoferro appends them.
@@ -343,7 +347,7 @@ Public Class SalvaGrb
         agg_indice(num_tratt_fer(punfer), DP1008, "Vertici ferro.", ritorno, 1)
         If ritorno = 0 Then Exit Sub
         p_coorFin_fer(punfer, num_tratt_fer(punfer) - 1) = dp2_puntacoordinata_(xi, yi, ritorno)
-        If ritorno = 0 Then Exit Sub
+        If ritorno = 0 Then num_tratt_fer(punfer) = num_tratt_fer(punfer) - 1 : Exit Sub
     End Sub
 
     ''' <summary>
@@ -395,7 +399,8 @@ Public Class SalvaGrb
         agg_indice(num_txt, DP1006, "Testi.", ritorno, 1)
         If ritorno = 0 Then Exit Sub
         p_coo_txt(num_txt - 1) = dp2_puntacoordinata_(x0, y0, ritorno)
-        If ritorno = 0 Then Exit Sub
+        ' A full coordinate table gives the slot back, as for bars, vertices and dimensions.
+        If ritorno = 0 Then num_txt = num_txt - 1 : Exit Sub
         p_stl_txt(num_txt - 1) = punstl
         incli_txt(num_txt - 1) = inclin
         p_Liv_txt(num_txt - 1) = punliv
@@ -409,14 +414,14 @@ Public Class SalvaGrb
         agg_indice(num_quo, DP1009, "Quote.", ritorno, 1)
         If ritorno = 0 Then Exit Sub
         p_c1_quo(num_quo - 1) = dp2_puntacoordinata_(x0, y0, ritorno)
-        If ritorno = 0 Then Exit Sub
+        If ritorno = 0 Then num_quo = num_quo - 1 : Exit Sub
         p_c2_quo(num_quo - 1) = dp2_puntacoordinata_(x1, y1, ritorno)
-        If ritorno = 0 Then Exit Sub
+        If ritorno = 0 Then num_quo = num_quo - 1 : Exit Sub
         ' Only posiztesti = 1 stores an explicit text point. Otherwise -1 marks that there is
         ' none, since no coordinate index is negative.
         If posiztesti = 1 Then
             p_c3_quo(num_quo - 1) = dp2_puntacoordinata_(xt, yt, ritorno)
-            If ritorno = 0 Then Exit Sub
+            If ritorno = 0 Then num_quo = num_quo - 1 : Exit Sub
         Else
             p_c3_quo(num_quo - 1) = -1
         End If

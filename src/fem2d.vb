@@ -592,13 +592,14 @@ Public Class fem2d
         For n = 1 To fem_nast
             ' Fixed-end actions for a transverse load varying linearly from qort1 to qort2, plus
             ' imposed curvature and strain. Example: uniform q gives end moments 5qL^2/60 =
-            ' qL^2/12 and end shears 10qL/20 = qL/2. Uniform axial load p gives pL/2 at each end.
+            ' qL^2/12 and end shears 10qL/20 = qL/2. Axial load p1 to p2 gives (2p1 + p2)L/6 at
+            ' the first end and (p1 + 2p2)L/6 at the second, pL/2 at each end when uniform.
             fem_S0(n, 1) = -(3 * fem_qort1(n) + 2 * fem_qort2(n)) * fem_last(n) ^ 2 / 60 - fem_E(n) * fem_J(n) * fem_muimp(n)
             fem_S0(n, 2) = (7 * fem_qort1(n) + 3 * fem_qort2(n)) * fem_last(n) / 20
-            fem_S0(n, 3) = -(fem_qpar1(n) + fem_qpar2(n)) * fem_last(n) / 4 + fem_E(n) * fem_A(n) * fem_lamimp(n)
+            fem_S0(n, 3) = -(2 * fem_qpar1(n) + fem_qpar2(n)) * fem_last(n) / 6 + fem_E(n) * fem_A(n) * fem_lamimp(n)
             fem_S0(n, 4) = (2 * fem_qort1(n) + 3 * fem_qort2(n)) * fem_last(n) ^ 2 / 60 + fem_E(n) * fem_J(n) * fem_muimp(n)
             fem_S0(n, 5) = (3 * fem_qort1(n) + 7 * fem_qort2(n)) * fem_last(n) / 20
-            fem_S0(n, 6) = -(fem_qpar1(n) + fem_qpar2(n)) * fem_last(n) / 4 - fem_E(n) * fem_A(n) * fem_lamimp(n)
+            fem_S0(n, 6) = -(fem_qpar1(n) + 2 * fem_qpar2(n)) * fem_last(n) / 6 - fem_E(n) * fem_A(n) * fem_lamimp(n)
         Next
 
         '------------------------------------------------------------
@@ -762,7 +763,7 @@ Public Class fem2d
             fem_ka(k, 0) = -fem_vi(k, 2)
             fem_ka(k, 1) = fem_vi(k, 1)
             fem_ka(k, 2) = 3 * (-i2 + fem_vi(k, 2)) / fem_last(k) ^ 2 - (2 * fem_vi(k, 1) + i1) / fem_last(k)
-            fem_ka(k, 3) = 2 * (fem_vi(k, 2) - i2) / fem_last(k) ^ 3 + (fem_vi(k, 1) + i1) / fem_last(k) ^ 2
+            fem_ka(k, 3) = 2 * (i2 - fem_vi(k, 2)) / fem_last(k) ^ 3 + (fem_vi(k, 1) + i1) / fem_last(k) ^ 2
 
 
         Next

@@ -79,9 +79,8 @@ Public Module Utili
         f2d.fem_InfoNod(PosizioneFissa) = AggiungiInfo_(InfoNod)    ' Info su nodo i-esimo
         f2d.fem_nnod = f2d.fem_nnod + 1        ' Incrementa contatore
 
-        ' This is the new node count. It equals the new node's number only when the node was
-        ' appended; in the example above it is 6 while the node sits at 3.
-        Return f2d.fem_nnod
+        ' The new node's number: 3 in the example above, nnod when the node was appended.
+        Return PosizioneFissa
 
     End Function
     ''' <summary>
@@ -392,6 +391,10 @@ Public Module Utili
                 If Lunghezza_Segmento_Piano_(f2d.fem_nod(punnod, 0), f2d.fem_nod(punnod, 1), f2d.fem_nod(f2d.fem_ast(I, 0), 0), f2d.fem_nod(f2d.fem_ast(I, 0), 1)) > NULLODIST And _
                 Lunghezza_Segmento_Piano_(f2d.fem_nod(punnod, 0), f2d.fem_nod(punnod, 1), f2d.fem_nod(f2d.fem_ast(I, 1), 0), f2d.fem_nod(f2d.fem_ast(I, 1), 1)) > NULLODIST Then
                     ' punto interno ai nodi dell′asta
+                    If f2d.fem_nast >= f2d.FEM002 Then
+                        MsgBox("E' stato raggiunto il numero massimo di aste.", MsgBoxStyle.Exclamation, TITOLOPROG)
+                        Exit Sub
+                    End If
                     f2d.fem_nast = f2d.fem_nast + 1
                     ' punnod lies between the ends, so both pieces keep the original direction.
                     ' Only A, J and E are copied; the new slot's other fields are left as they

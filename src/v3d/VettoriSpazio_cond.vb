@@ -11,10 +11,10 @@ Public Module VettoriSpazio_cond
     ''' </summary>
     Private Nullo_v3d As Double = 0.0001
     ''' <summary>
-    ''' Returns 0 when the product of the two lengths is below Nullo_v3d. For example, lengths 0.005
-    ''' and 0.005 give 0.000025, so the result then reads like a right angle.
+    ''' Returns 0, with ritorno 0, when the product of the two lengths is below Nullo_v3d. For
+    ''' example, lengths 0.005 and 0.005 give 0.000025, so only ritorno tells it from a right angle.
     ''' </summary>
-    Public Function CosenoTraDueVettoriSpazio_(ByVal u() As Double, ByVal v() As Double, Optional ByVal ritorno As Integer = 1) As Double
+    Public Function CosenoTraDueVettoriSpazio_(ByVal u() As Double, ByVal v() As Double, Optional ByRef ritorno As Integer = 1) As Double
         '
         'ritorno 1 = associabile ad angolo compreso tra 0 e pgreco
         '        0 = associabile ad angolo compreso tra pgreco e 2pgreco

@@ -57,7 +57,7 @@ Public Class FemTests
         Assert.AreEqual(1, Utili.AggiungiNodo_(f, 0.0005, -0.0005, "B"))
         Assert.AreEqual("|A|B|", f.fem_InfoNod(1))
         Assert.AreEqual(2, f.fem_nnod)
-        Assert.AreEqual(3, Utili.AggiungiNodo_(f, 250, 0, "M", 1, 2))
+        Assert.AreEqual(2, Utili.AggiungiNodo_(f, 250, 0, "M", 1, 2))
         Assert.AreEqual({0.0, 250.0, 500.0}, {f.fem_nod(1, 0), f.fem_nod(2, 0), f.fem_nod(3, 0)})
         Assert.AreEqual("|M|", f.fem_InfoNod(2))
         Assert.AreEqual(2, Utili.Puntanodo_(f, 250, 0))
@@ -227,6 +227,23 @@ Public Class FemTests
         Dim rv(3) As Double
         f.fem_reazioni(rv, 3)
         Assert.AreEqual(1.25 * 10 * 500, rv(2), 0.000001)
+    End Sub
+
+    <Test>
+    Public Sub CaricoAssialeLineareECurvaturaImposta()
+        ' Axial load from 0 to 10 with both ends held: qL/6 at the first end, qL/3 at the second.
+        Dim f As fem2d = Asta(500, 1, 0, 0, 2, 0, 0)
+        Utili.AggiungiCaricoAstaParalleloLocale(f, 1, 0, 10)
+        Risolvi(f)
+        Assert.AreEqual(10 * 500 / 6.0, f.fem_nor_(1, 0), 0.000001)
+        Assert.AreEqual(-10 * 500 / 3.0, f.fem_nor_(1, 500), 0.000001)
+        ' A free curvature on a simply supported member bends it into a parabola that stays on
+        ' both supports.
+        f = Asta(500, 1, 0, 0, 2, 0, 3)
+        f.fem_muimp(1) = 0.00001
+        Risolvi(f)
+        Assert.AreEqual(0, f.fem_deform_(1, 500), 0.000000001)
+        Assert.AreEqual(0.00001 * 500 ^ 2 / 8, Math.Abs(f.fem_deform_(1, 250)), 0.000000001)
     End Sub
 
     <Test>

@@ -61,11 +61,23 @@ Public Class SalvaGrbTests
         Assert.AreEqual(0, r)
         g.dp2_aggiungicoordinata(5, 5, r)
         Assert.AreEqual(0, r)
+        ' Records that need a new point give their slot back.
+        g.dp2_aggiungitesto(5, 5, 1, 0, 0, 0, "T", r)
+        Assert.AreEqual(0, r)
+        g.dp2_aggiungiquota(0, 0, 5, 5, 1, "X", 0, -20, r)
+        Assert.AreEqual(0, r)
+        g.dp2_aggiungiferronuovo_(5, 5, 1.6, 2, 0, r)
+        Assert.AreEqual(0, r)
+        Dim f As Integer = g.dp2_aggiungiferronuovo_(0, 0, 1.6, 2, 0, r)
+        g.dp2_aggiungitrattoferro(f, 5, 5, r)
+        Assert.AreEqual(0, r)
         Assert.AreEqual({"DIMENSIONAMENTO MASSIMO"}, Dialoghi.Visti())
         Dim nome As String = Path.Combine(Dialoghi.Cartella(), "d.grb")
         g.dp2_salvagrb(nome, r)
         Dim righe As String() = File.ReadAllLines(nome)
         Assert.AreEqual(" 2", righe(10))
         Assert.AreEqual(" 1", righe(14))
+        Assert.AreEqual({" 0", " 0", " 1"}, {righe(18), righe(21), righe(22)})
+        Assert.AreEqual(" 0", righe(27))
     End Sub
 End Class
