@@ -165,6 +165,7 @@ Public Class IntCod
         End If
         Dim for_, do_ As Double
         for_ = valutaespressione_(Left(testo, p1 - 1), ritorno)
+        If ritorno = 0 Then Return 0
 
         do_ = valutaespressione_(Right(testo, Len(testo) - p2), ritorno)
         If OP = 1 Then ' maggiore o uguale
@@ -220,7 +221,8 @@ Public Class IntCod
         ritorno = 1
         Dim t1, t2, t3 As String
         t1 = "math.pi"
-        t2 = Math.PI
+        ' Str writes numbers with the "." that Val reads, whatever the locale.
+        t2 = Str(Math.PI)
         Dim p1, p2, p3, p4 As Integer
         Dim faida As Double
         sostituisci_stringa(testo, t1, t2, 0, 0, 0)
@@ -228,7 +230,7 @@ Public Class IntCod
         If InStr(testo, "vr(") > 0 Then
             For p2 = 0 To (va1_numero - 1)
                 t1 = "vr(" & va1_nome(p2) & ")"
-                t3 = va1_valore(p2)
+                t3 = Str(va1_valore(p2))
                 sostituisci_stringa(testo, t1, t3, 0, 0, 0)
             Next
             If InStr(testo, "vr(") > 0 Then
@@ -253,7 +255,7 @@ Public Class IntCod
             risolvifunzione_(testo, p3, faida, ritorno)
             If ritorno = 0 Then Return 0
             ' sostituisce il lavoro fatto
-            testo = Left(testo, p3 - 1) & faida & Right(testo, Len(testo) - p4)
+            testo = Left(testo, p3 - 1) & Str(faida) & Right(testo, Len(testo) - p4)
         Next
         ritorno = controllodimensionamentomassimo_(p1 + 1, DIM003, "numero massimo di parentesi ( " & testo & " )", 1, 0)
         If ritorno = 0 Then Return 0
@@ -340,9 +342,10 @@ Public Class IntCod
         For p1 = 1 To Len(testo)
             ' elimina le "e" preceduta da un numero
             If Mid(testo, p1, 1) = "*" Or Mid(testo, p1, 1) = "/" Or Mid(testo, p1, 1) = "+" Or Mid(testo, p1, 1) = "-" Then
-                ' A + or - right after "e" is an exponent sign, so "1e-5" stays one number, and
-                ' one right after another operator is the sign of the number after it, as in "2*-5".
-                If p1 = 1 OrElse InStr("e+-*/", Mid(testo, p1 - 1, 1)) = 0 Then
+                ' A + or - right after "e" or "E" is an exponent sign, so "1e-5" and Str's "1E-05"
+                ' stay one number, and one right after another operator is the sign of the number
+                ' after it, as in "2*-5".
+                If p1 = 1 OrElse InStr("eE+-*/", Mid(testo, p1 - 1, 1)) = 0 Then
                     agg_indice(poscoe, DIM004 - 1, "numero massimo di operatori (" & testo & ")", ritorno, 1)
                     If ritorno = 0 Then Return 0
                     poscoe_(poscoe - 1) = p1

@@ -62,6 +62,24 @@ Public Class IntCodTests
     End Sub
 
     <Test>
+    Public Sub DecimaliConLaVirgolaEPiccoliValori()
+        Dim ic As New IntCod()
+        Dim r As Integer
+        Dim prima As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+        Try
+            ic.DimVariabileDiretta("c", 1.5, r)
+            ic.DimVariabileDiretta("p", 0.00001, r)
+            Assert.AreEqual(3.0, ic.valutaespressione_("vr(c)*2", r))
+            Assert.AreEqual(3.0, ic.valutaespressione_("(1+0.5)*2", r))
+            Assert.AreEqual(Math.PI * 2, ic.valutaespressione_("math.pi*2", r), 0.000000001)
+            Assert.AreEqual(0.00002, ic.valutaespressione_("vr(p)*2", r), 1.0E-15)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = prima
+        End Try
+    End Sub
+
+    <Test>
     Public Sub TestSuOgniOperatore()
         Dim ic As New IntCod()
         Dim r As Integer
