@@ -248,8 +248,9 @@ Public Class PfdEc2
     Public Sub New(Optional ByVal MaxVertici As Integer = 50, Optional ByVal MaxFerri As Integer = 100, Optional ByVal MaxContorni As Integer = 2, Optional ByVal MaxMateriali As Integer = 4, Optional ByVal MaxVertMater As Integer = 10)
         EC2001 = MaxVertici
         ' EC2002 bounds the sub-zone arrays in Ec2_calcoloreazioni. These hold contour vertices,
-        ' edge crossing points and the closing copy of the first point.
-        EC2002 = MaxVertici
+        ' edge crossing points and the closing copy of the first point. Each edge adds at most two
+        ' points, its first vertex and a crossing or two crossings, so 2 * MaxVertici holds them.
+        EC2002 = 2 * MaxVertici
         EC2003 = MaxFerri
         EC2004 = MaxContorni
         EC2005 = MaxMateriali
@@ -862,8 +863,8 @@ Public Class PfdEc2
             Call Ec2_calcoloreazioni(0, MolIma, 0)
             '
         Next citera
-        ' A citera of MAXITERAZIONI_EC2 - 1 or more is reported as no convergence (errore 1).
-        If citera >= MAXITERAZIONI_EC2 - 1 Then
+        ' Only a loop that ran out of passes is reported as no convergence (errore 1).
+        If citera >= MAXITERAZIONI_EC2 Then
             errore_ec2 = 1
             Exit Sub
         End If
@@ -1436,6 +1437,7 @@ ES1:
             pip(2) = xp(ss + 1)
             ppi(2) = yp(ss + 1)
             Call Ec2_parametriparabola(pip, ppi, par, ritorno)
+            If ritorno = 0 Then Exit Sub
             epsmat_ec2(punmat, ss) = xm(ss)
             coemat_ec2(punmat, ss + 1, 0) = par(0)
             coemat_ec2(punmat, ss + 1, 1) = par(1)

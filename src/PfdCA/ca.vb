@@ -60,11 +60,11 @@ Public Module CA
     Private Sub InformazioniAggiuntiveCLS(ByVal pfd As PfdEc2)
         Dim I, J As Integer
 
-        ' Vertex 0 of contour 0 seeds the range, so the inner loop starts from vertex 1.
+        ' Vertex 0 of contour 0 seeds the range; every contour is then read from its vertex 0.
         ysezmax = pfd.ysez_ec2(0, 0)
         ysezmin = pfd.ysez_ec2(0, 0)
         For I = 0 To pfd.nrocon_ec2 - 1
-            For J = 1 To pfd.nrover_ec2(I) - 1
+            For J = 0 To pfd.nrover_ec2(I) - 1
                 If ysezmax < pfd.ysez_ec2(I, J) Then ysezmax = pfd.ysez_ec2(I, J)
                 If ysezmin > pfd.ysez_ec2(I, J) Then ysezmin = pfd.ysez_ec2(I, J)
             Next J
@@ -317,7 +317,7 @@ Public Module CA
                 pfd.ysez_ec2(0, i) = pfd.ysez_ec2(0, i) - yMassimo
                 pfd.zsez_ec2(0, i) = pfd.zsez_ec2(0, i) - xmed
             Next i
-            For i = 0 To pfd.nrofer_ec2
+            For i = 0 To pfd.nrofer_ec2 - 1
                 pfd.yfer_ec2(i) = pfd.yfer_ec2(i) - yMassimo
                 pfd.zfer_ec2(i) = pfd.zfer_ec2(i) - xmed
             Next i
@@ -424,7 +424,7 @@ Public Module CA
                            , ByVal epsammcls As Double _
                            , ByVal epsammacc As Double _
                            , Optional ByVal segno As Integer = 1 _
-                           , Optional ByVal ritorno As Integer = 1 _
+                           , Optional ByRef ritorno As Integer = 1 _
                            , Optional ByRef chirompe As Integer = 0 _
                            , Optional ByRef x_su_d As Double = 0 _
                            , Optional ByVal InfoSezio As Integer = 1) As Double
@@ -508,7 +508,7 @@ Public Module CA
                                          , ByVal epsammcls As Double _
                                          , ByVal epstracls As Double _
                                          , Optional ByVal segno As Integer = 1 _
-                                         , Optional ByVal ritorno As Integer = 1 _
+                                         , Optional ByRef ritorno As Integer = 1 _
                                          , Optional ByRef x_su_d As Double = 0 _
                                          , Optional ByVal InfoSezio As Integer = 1) As Double
 
@@ -624,13 +624,12 @@ Public Module CA
             End If
         End If
 ' Both ends are recomputed so that a Norm already within TOLLNORM of an end is accepted without
-' bisection. In that case epscls and epsacc are not written and keep the values the caller passed
-' in.
+' bisection. In that case epscls and epsacc return the strains of that end.
 VaNormalmente:  'ora le deformazioni ammissibili comprendono il valore da cercare
         Ec2risolvi(pfd, cls_U, acc_U, ycls, yacc, ritorno)
-        If Math.Abs(Norm - pfd.solrea_ec2(3)) <= TOLLNORM Then ritorno = 1 : Exit Sub
+        If Math.Abs(Norm - pfd.solrea_ec2(3)) <= TOLLNORM Then ritorno = 1 : epscls = cls_U : epsacc = acc_U : Exit Sub
         Ec2risolvi(pfd, cls_D, acc_D, ycls, yacc, ritorno)
-        If Math.Abs(Norm - pfd.solrea_ec2(3)) <= TOLLNORM Then ritorno = 1 : Exit Sub
+        If Math.Abs(Norm - pfd.solrea_ec2(3)) <= TOLLNORM Then ritorno = 1 : epscls = cls_D : epsacc = acc_D : Exit Sub
 
         ' bisezione per al massimo MAXCICLI iterazioni
         For i = 0 To MAXCICLI - 1

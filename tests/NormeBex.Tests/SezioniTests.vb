@@ -86,6 +86,30 @@ Public Class SezioniTests
     End Sub
 
     <Test>
+    Public Sub SottozonaConPiuPuntiCheVertici()
+        ' A diagonal plane puts the square's other two corners inside the band from -0.01 to 0,
+        ' which cuts all four edges: six points on a contour of four vertices.
+        Dim p As New PfdEc2(MaxVertici:=4)
+        Dim r As Integer
+        CA.SezioneRettangolareInserisci(p, 30, 50, r)
+        p.Utl_InserMaterElastico(-0.01, 0.01, 300000)
+        p.defoeq_ec2(1) = 0.008 / 25 : p.defoeq_ec2(2) = 0.008 / 15 : p.defoeq_ec2(3) = -0.013
+        p.Ec2_calcoloreazioni(r)
+        Assert.AreEqual(1, r)
+        ' Elastic everywhere: N is E times the area times the strain at the centroid.
+        Assert.AreEqual(300000 * 1500 * -0.005, p.solrea_ec2(3), 0.001)
+    End Sub
+
+    <Test>
+    Public Sub MaterialeConTrattoDegenere()
+        Dim p As New PfdEc2()
+        Dim r As Integer
+        Dim x As Double() = {-0.0035, -0.002, -0.002, 0}, y As Double() = {-100, -100, -50, 0}
+        p.Ec2_ParametriMateriale(0, 4, 0, x, y, x, y, 0, r)
+        Assert.AreEqual(0, r)
+    End Sub
+
+    <Test>
     Public Sub TolleranzaNullaEdAreaNulla()
         Dim p As PfdEc2 = Sezione()
         Dialoghi.Azzera()
@@ -162,9 +186,11 @@ Public Class SezioniTests
     End Sub
 
     <Test>
-    Public Sub SenzaFerriNessunMomento()
+    Public Sub SenzaFerriOSenzaEquilibrioNessunMomento()
         Dim r As Integer
         Assert.AreEqual(0, CA.MomRot_SezRett_SLU(New PfdEc2(), 30, 50, 4, 0, 4, 0, FCD, FYD, FYD, 1, 0, r))
+        Assert.AreEqual(0, r)
+        Assert.AreEqual(0, CA.MomRot_SezRett_SLU(New PfdEc2(), 30, 50, 4, 10, 4, 5, FCD, FYD, FYD, 1, -10000000, r))
         Assert.AreEqual(0, r)
         Assert.AreEqual(0, CA.MomRot_SezRett_TA(New PfdEc2(), 30, 50, 4, 0, 4, 0, 97.5, 2550, 1, 0, r))
         Assert.AreEqual(0, r)
@@ -189,6 +215,23 @@ Public Class SezioniTests
         Assert.AreEqual({3.0, 0.0}, {chirompe, xd})
         Assert.AreEqual(0, CA.MomRott_sezionequalunque(p, -10000000, 0.0035, 0.01, 1, 1, chirompe, xd))
         Assert.AreEqual(2, chirompe)
+    End Sub
+
+    <Test>
+    Public Sub VerticeZeroDelSecondoContornoInCima()
+        ' A 30x40 rectangle with a triangle on top whose vertex 0 is the apex at y = 50.
+        Dim p As New PfdEc2()
+        Dim r, chirompe As Integer
+        Dim xd As Double
+        CA.SezioneRettangolareInserisci(p, 30, 40, r)
+        p.nrocon_ec2 = 2 : p.nrover_ec2(1) = 3
+        Dim z As Double() = {0, 15, -15, 0}, y As Double() = {50, 40, 40, 50}
+        For v As Integer = 0 To 3 : p.zsez_ec2(1, v) = z(v) : p.ysez_ec2(1, v) = y(v) : Next
+        CA.InserisciDueFerriSecchi(p, 4, 30, 46, 0)
+        CA.MomRot_datifissi_SLU(p, FCD, FYD, FYD)
+        CA.MomRott_sezionequalunque(p, 0, 0.0035, 0.01, 1, r, chirompe, xd)
+        Assert.AreEqual({1, 1}, {r, chirompe})
+        Assert.AreEqual(-0.0035, p.Ec2_equilibrio_(0, 50), 0.000000001)
     End Sub
 
     <Test>
