@@ -106,7 +106,7 @@ Public Class LegStr
 
     Public Sub legstr(dirlav As String, Optional nomfil As String = "struttur.str", Optional ByRef ritorno As Integer = 1, Optional visualizzaerrore As Int32 = 1, Optional peranteprima As Int32 = 0)
 
-        Dim i As Integer, j As Integer, k As Integer, l As Integer, m As Integer, n1 As Integer, stringa As String
+        Dim i As Integer, j As Integer, l As Integer, n1 As Integer, stringa As String
 
         ' Set to 0 on every failure path. It stays 1 only after a full read or an early preview
         ' stop.

@@ -394,13 +394,10 @@ Public Class fem2d
     Sub fem_risolvo_sistema_str(ByRef ritorno As Integer)
 
         Dim a, b, c As Double
-        Dim i, j, k As Integer
+        Dim i, j As Integer
         Dim l As Double
-        Dim m As Integer
-        Dim dx, dy As Double
         Dim delta As Double
-        Dim angolo As Double
-        Dim i1, n As Integer
+        Dim n As Integer
         Dim xj, yj, xn, yn As Double
         Dim [is], js As Integer
         ' Every member needs two distinct nodes, since a zero fem_last divides by zero below.
@@ -573,9 +570,8 @@ Public Class fem2d
     '                             ( spostam termini impressi )
     ' =================================================================
     Sub fem_risolvo_sistema_car(ByRef ritorno As Integer)
-        Dim i, j, k As Integer
+        Dim i, k As Integer
         Dim n As Integer
-        Dim a As Double
         Dim i1 As Double
         Dim i2 As Double
         Dim [is], js, ks As Integer

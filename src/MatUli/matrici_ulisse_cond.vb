@@ -1,5 +1,4 @@
 Imports NormeBex.generali.Module1_private
-Imports NormeBex.generali.general
 Imports NormeBex.matrici.Matrici_cond
 
 Namespace MatUli

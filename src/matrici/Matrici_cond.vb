@@ -1,7 +1,5 @@
-Imports NormeBex.generali.general
 Imports NormeBex.generali.Module1_private
 Imports System.Math
-Imports NormeBex.matrici.Matrici_cond
 
 
 Namespace matrici
