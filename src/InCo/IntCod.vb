@@ -137,7 +137,7 @@ Public Class IntCod
         ' p1 is the zero-based index of the line in co1_testo.
         t1 = "Errore alla riga" & Str(p1) & " :" & Chr(13) & co1_testo(p1)
         If t2 <> "" Then t1 = t1 & Chr(13) & Chr(13) & t2
-        MsgBox(t1, 48, TITOLOSPAZIO)
+        MsgBox(t1, MsgBoxStyle.Exclamation, TITOLOSPAZIO)
     End Sub
     ''' <summary>
     ''' Returns 1 for true and 0 for false.
@@ -159,7 +159,7 @@ Public Class IntCod
         If OP = 0 And p1 > 0 Then p2 = p1 : OP = 5
         ' Fails when no operator was found or nothing follows it.
         If OP = 0 Or p2 > Len(testo) - 1 Or p1 < 2 Then
-            MsgBox("Errore:" & Chr(13) & testo, 48, "Valutazione test")
+            MsgBox("Errore:" & Chr(13) & testo, MsgBoxStyle.Exclamation, "Valutazione test")
             ritorno = 0
             Return 0
         End If
@@ -196,7 +196,7 @@ Public Class IntCod
         Dim p1 As Integer
         p1 = InStr(testo, "=")
         If p1 < 2 Or p1 > Len(testo) - 1 Then
-            MsgBox("Errore: formato non corretto.", 48, "Assegnazione variabile")
+            MsgBox("Errore: formato non corretto.", MsgBoxStyle.Exclamation, "Assegnazione variabile")
             ritorno = 0
             Exit Sub
         End If
@@ -205,13 +205,13 @@ Public Class IntCod
         OrdinaVariabile_(nom1, 1, 1)
         Dim p2 As Integer = punvar_(nom1)
         If p2 = -1 Then
-            MsgBox("Errore: variabile non trovata (" & nom1 & ")", 48, "Assegnazione variabile")
+            MsgBox("Errore: variabile non trovata (" & nom1 & ")", MsgBoxStyle.Exclamation, "Assegnazione variabile")
             ritorno = 0
             Exit Sub
         End If
         ' Constants cannot be reassigned.
         If va1_lettur(p2) = 1 Then
-            MsgBox("Errore: variabile di sola lettura (" & nom1 & ")", 48, "Assegnazione variabile")
+            MsgBox("Errore: variabile di sola lettura (" & nom1 & ")", MsgBoxStyle.Exclamation, "Assegnazione variabile")
             ritorno = 0
             Exit Sub
         End If
@@ -235,7 +235,7 @@ Public Class IntCod
             Next
             If InStr(testo, "vr(") > 0 Then
                 ritorno = 0
-                MsgBox("Errore: variabile non trovata." & Chr(13) & testo, 48, "Valuta espressione")
+                MsgBox("Errore: variabile non trovata." & Chr(13) & testo, MsgBoxStyle.Exclamation, "Valuta espressione")
                 Return 0
             End If
         End If
@@ -264,7 +264,7 @@ Public Class IntCod
         If ritorno = 0 Then Return 0
         Return faida
 98:     ritorno = 0
-        MsgBox("Errore sulle parentesi:" & Chr(13) & testo, 48, "Valuta espressione")
+        MsgBox("Errore sulle parentesi:" & Chr(13) & testo, MsgBoxStyle.Exclamation, "Valuta espressione")
 
     End Function
     Sub risolvifunzione_(ByVal testo As String, ByRef PunCar As Integer, ByRef valore As Double, ByRef ritorno As Integer)
@@ -411,7 +411,7 @@ Public Class IntCod
         ' The reduction must leave exactly one coefficient.
         If poscoe <> 1 Then
             ritorno = 0
-            MsgBox("Errore:" & Chr(13) & testo, 48, "espressione di soli numeri")
+            MsgBox("Errore:" & Chr(13) & testo, MsgBoxStyle.Exclamation, "espressione di soli numeri")
             Return 0
         End If
         Return coeffic(0)
@@ -506,7 +506,7 @@ Public Class IntCod
         If messaggio <> "" Then
             t1 = t1 & Chr(13) & Chr(13) & messaggio
         End If
-        MsgBox(t1, 48, TITOLOSPAZIO)
+        MsgBox(t1, MsgBoxStyle.Exclamation, TITOLOSPAZIO)
 
     End Sub
     ''' <summary>
@@ -576,7 +576,7 @@ Public Class IntCod
             End Using
         Catch ex As Exception
             ritorno = 0
-            MsgBox("Errore in lettura del file " & nomfil & Chr(13) & "Try: " & ex.Message, 64 + 0, TITOLOSPAZIO)
+            MsgBox("Errore in lettura del file " & nomfil & Chr(13) & "Try: " & ex.Message, MsgBoxStyle.Information, TITOLOSPAZIO)
         End Try
     End Sub
 End Class

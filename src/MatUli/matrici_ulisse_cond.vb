@@ -244,7 +244,7 @@ Public Module Matrici_ulisse_cond
                                         ByVal maxcicli As Integer, ByVal errore As Double, _
                                          ByVal mf_xk0(,) As Double, ByVal mf_R(,) As Double, ByRef ritorno As Integer)
 
-        Dim cicli, irig, icol, primoerr As New Integer
+        Dim cicli, irig, icol, primoerr As Integer
 
         ritorno = 1
 

@@ -118,7 +118,7 @@ Public Module CA
         End If
         ' errore
         MomRot_SezRett_SLU = 0
-        ritorno = False
+        ritorno = 0
     End Function
 
     '-------------------------------------------------------------------------------
@@ -166,7 +166,7 @@ Public Module CA
             End If
         End If
         ' errore
-        MomRot_SezRett_TA = False
+        MomRot_SezRett_TA = 0
         ritorno = 0
     End Function
 

@@ -79,7 +79,7 @@ Public Module Matrici_cond
                                           Optional ByVal primoindice As Integer = 0) As Double
 
         Dim i, j, nrminori As Integer
-        Dim uplimit As New Integer
+        Dim uplimit As Integer
         Dim Complementoalgebrico3_ As Double
         Dim sottodeterminante(,) As Double
 
@@ -120,7 +120,7 @@ Public Module Matrici_cond
     ''' </summary>
     Public Function Matrice_determinante3_(ByVal mt1(,) As Double, ByVal Optional primoindice As Integer = 0) As Double
         Dim i As Integer
-        Dim uplimit As New Integer
+        Dim uplimit As Integer
         Dim elemento0, Determinante_ As Double
 
         uplimit = primoindice + 2
@@ -139,8 +139,8 @@ Public Module Matrici_cond
     ''' 1. The threshold is absolute, not scaled to the entries.
     ''' </summary>
     Public Function Matrice_inversa3_(ByVal mt1(,) As Double, ByVal mt2(,) As Double, Optional ByVal primoindice As Integer = 0) As Integer
-        Dim i, j, uplimit, ritorno As New Integer
-        Dim determ As New Double
+        Dim i, j, uplimit, ritorno As Integer
+        Dim determ As Double
 
         uplimit = primoindice + 2
 
