@@ -350,8 +350,8 @@ Public Class PfdEc2
         '             0 - non gestiti punti
         '             1 - gestione punti
         '
-        Dim x, dbl As Double
-        Dim comma As DOUBLE
+        Dim x, passo As Double
+        Dim xmax As DOUBLE
         Dim par1(500) As Double
         '
         Dim nummat, pun, fer, fer1 As Integer
@@ -395,15 +395,15 @@ Public Class PfdEc2
                     ' The plot range extends 10% of the breakpoint span beyond each end. Example:
                     ' breakpoints -0.0035 and 0.01 give -0.00485 to 0.01135.
                     x = epsmat_ec2(nummat, 0) - (epsmat_ec2(nummat, npumat_ec2(nummat) - 1) - epsmat_ec2(nummat, 0)) * 0.1
-                    comma = epsmat_ec2(nummat, npumat_ec2(nummat) - 1) + (epsmat_ec2(nummat, npumat_ec2(nummat) - 1) - epsmat_ec2(nummat, 0)) * 0.1
-                    dbl = (comma - x) / (nrodiv - 1)
+                    xmax = epsmat_ec2(nummat, npumat_ec2(nummat) - 1) + (epsmat_ec2(nummat, npumat_ec2(nummat) - 1) - epsmat_ec2(nummat, 0)) * 0.1
+                    passo = (xmax - x) / (nrodiv - 1)
                     '           mettiamo a punto con punto coincidente
                     fer = nrodiv + 1
                     ' nrodiv + 1 grid points, the last one step past the range end. Breakpoints
                     ' are then appended, so par1 must hold nrodiv + 1 + npumat values (upper bound
                     ' 500).
                     For pun = 0 To fer - 1
-                        par1(pun) = x + dbl * pun
+                        par1(pun) = x + passo * pun
                     Next pun
                     For pun = 0 To npumat_ec2(nummat) - 1
                         fer = fer + 1
@@ -1648,29 +1648,28 @@ ES1:
         '
         ' 	    ---- Dichiarazioni variabili ----
         Dim puntra As INTEGER
-        Dim tipo As Integer
-        Dim eps1, eps2, delta, discr As Double
+        Dim supunto As Integer
+        Dim aa, bb, cc, discr As Double
         '
         ritorno = 1
-        puntra = Utl_TrattoDaSigma_(sig, punmat, tipo, ritorno)
+        puntra = Utl_TrattoDaSigma_(sig, punmat, supunto, ritorno)
         If ritorno = 0 Then
             Utl_EpsilonDaSigma_ = 0
             Exit Function
         End If
         ' supunto = 1 means sig matched a breakpoint, so its strain is returned directly.
-        If tipo = 1 Then ' corrisponde a punto trovato
+        If supunto = 1 Then ' corrisponde a punto trovato
             Utl_EpsilonDaSigma_ = epsmat_ec2(punmat, puntra)
             Exit Function
         End If
         '
         ' trovato intervallo
-        eps1 = coemat_ec2(punmat, puntra, 0)
-        ' eps1, eps2 and delta hold the a, b and c coefficients of the segment, not strains.
-        eps2 = coemat_ec2(punmat, puntra, 1)
-        delta = coemat_ec2(punmat, puntra, 2)
+        aa = coemat_ec2(punmat, puntra, 0)
+        bb = coemat_ec2(punmat, puntra, 1)
+        cc = coemat_ec2(punmat, puntra, 2)
         ' A flat segment has no unique strain. End segments return their inner breakpoint, and
         ' inner ones return the bounding breakpoint closer to zero.
-        If Math.Abs(eps1) < NULLO And Math.Abs(eps2) < NULLO Then
+        If Math.Abs(aa) < NULLO And Math.Abs(bb) < NULLO Then
             If puntra = 0 Then
                 Utl_EpsilonDaSigma_ = epsmat_ec2(punmat, 0)
             ElseIf puntra = npumat_ec2(punmat) Then
@@ -1680,21 +1679,21 @@ ES1:
             Else
                 Utl_EpsilonDaSigma_ = epsmat_ec2(punmat, puntra - 1)
             End If
-        ElseIf Math.Abs(eps1) < NULLO Then
+        ElseIf Math.Abs(aa) < NULLO Then
             ' Linear segment: eps = (sig - c)/b. Example: b = 200000, c = 0, sig = 400 gives
             ' 0.002.
-            Utl_EpsilonDaSigma_ = (sig - delta) / eps2
+            Utl_EpsilonDaSigma_ = (sig - cc) / bb
         Else
             ' Quadratic segment. Example: a = 1, b = 0, c = 0, sig = 4 gives roots +2 and -2. A
             ' negative discriminant sets ritorno to 0.
-            discr = eps2 * eps2 - 4.0 * eps1 * (delta - sig)
+            discr = bb * bb - 4.0 * aa * (cc - sig)
             If discr < 0 Then
                 ritorno = 0
                 Utl_EpsilonDaSigma_ = 0
                 Exit Function
             End If
-            Utl_EpsilonDaSigma_ = (-eps2 + Math.Sqrt(discr)) / (2.0 * eps1)
-            discr = (-eps2 - Math.Sqrt(discr)) / (2.0 * eps1)
+            Utl_EpsilonDaSigma_ = (-bb + Math.Sqrt(discr)) / (2.0 * aa)
+            discr = (-bb - Math.Sqrt(discr)) / (2.0 * aa)
             ' The minus root replaces the plus root only when it lies within the segment's
             ' breakpoints. This test reads epsmat(puntra - 1), so the branch assumes puntra is at
             ' least 1.

@@ -175,7 +175,7 @@ Public Class SalvaGrb
         Dim x_max As Double
         Dim y_Min As Double
         Dim y_max As Double
-        Dim XmGrb As Double
+        Dim x_Min As Double
         Dim legCoorFin As String
 
         ritorno = 1
@@ -202,17 +202,17 @@ Public Class SalvaGrb
                     fileh.WriteLine(des_liv(ll))
                 Next ll
                 'limiti
-                XmGrb = x_coor(0)
+                x_Min = x_coor(0)
                 x_max = x_coor(0)
                 y_Min = y_coor(0)
                 y_max = y_coor(0)
                 For ll = 1 To n_coor - 1
-                    XmGrb = Math.Min(XmGrb, x_coor(ll))
+                    x_Min = Math.Min(x_Min, x_coor(ll))
                     x_max = Math.Max(x_max, x_coor(ll))
                     y_Min = Math.Min(y_Min, y_coor(ll))
                     y_max = Math.Max(y_max, y_coor(ll))
                 Next ll
-                ris1 = recordperfile_(XmGrb, x_max, "", "", "", 0)
+                ris1 = recordperfile_(x_Min, x_max, "", "", "", 0)
                 fileh.WriteLine(ris1)
                 ris1 = recordperfile_(y_Min, y_max, "", "", "", 0)
                 fileh.WriteLine(ris1)

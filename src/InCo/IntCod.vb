@@ -75,7 +75,7 @@ Public Class IntCod
                         ' "then" must be at position 8 or later, the minimum for "if a=b then".
                         If p2 < 8 Then GoTo 60
                         ' verifica che sia formattata bene    if ... then (8 caratteri minimo)
-                        Dim testoelse As String = Mid(t1, 4, p2 - 4)
+                        Dim testocondizione As String = Mid(t1, 4, p2 - 4)
                         'estrae il testo della condizione
                         Dim i2 As Integer = 0 ' punatore per la clausola else
                         Dim i3 As Integer = -1 ' punatore per il finesele
@@ -102,7 +102,7 @@ Public Class IntCod
                         ' The else and end if markers are switched off so the loop does not parse
                         ' them as statements.
                         riga(i2) = 0 : riga(i3) = 0
-                        p2 = valutatest_(testoelse, ritorno)
+                        p2 = valutatest_(testocondizione, ritorno)
                         If ritorno = 0 Then GoTo 60
                         If p2 = 1 Then
                             ' test vero
@@ -163,31 +163,31 @@ Public Class IntCod
             ritorno = 0
             Return 0
         End If
-        Dim for_, do_ As Double
-        for_ = valutaespressione_(Left(testo, p1 - 1), ritorno)
+        Dim sinistro, destro As Double
+        sinistro = valutaespressione_(Left(testo, p1 - 1), ritorno)
         If ritorno = 0 Then Return 0
 
-        do_ = valutaespressione_(Right(testo, Len(testo) - p2), ritorno)
+        destro = valutaespressione_(Right(testo, Len(testo) - p2), ritorno)
         If OP = 1 Then ' maggiore o uguale
             ' Comparisons use a tolerance of 0.000001; for example, 1.0000005 = 1 is true, while
             ' 1.0000005 > 1 is false.
-            If for_ > do_ - 0.000001 Then Return 1
+            If sinistro > destro - 0.000001 Then Return 1
             Return 0
         End If
         If OP = 2 Then ' minore o uguale
-            If for_ < do_ + 0.000001 Then Return 1
+            If sinistro < destro + 0.000001 Then Return 1
             Return 0
         End If
         If OP = 3 Then ' maggiore
-            If for_ > do_ + 0.000001 Then Return 1
+            If sinistro > destro + 0.000001 Then Return 1
             Return 0
         End If
         If OP = 4 Then ' minore
-            If for_ < do_ - 0.000001 Then Return 1
+            If sinistro < destro - 0.000001 Then Return 1
             Return 0
         End If
         If OP = 5 Then ' uguale
-            If Math.Abs(for_ - do_) < 0.000001 Then Return 1
+            If Math.Abs(sinistro - destro) < 0.000001 Then Return 1
             Return 0
         End If
     End Function
@@ -224,7 +224,7 @@ Public Class IntCod
         ' Str writes numbers with the "." that Val reads, whatever the locale.
         t2 = Str(Math.PI)
         Dim p1, p2, p3, p4 As Integer
-        Dim faida As Double
+        Dim valore As Double
         sostituisci_stringa(testo, t1, t2, 0, 0, 0)
         ' Every vr(name) is replaced by the variable's value before the groups are evaluated.
         If InStr(testo, "vr(") > 0 Then
@@ -249,20 +249,20 @@ Public Class IntCod
             If p4 <= p3 + 1 Then GoTo 98
             t2 = Mid(testo, p3 + 1, p4 - p3 - 1) ' t2 = testo tra parentesi
             ' pulisce il testo dalle parentesi e dice ipotesi che al v'interno ci siano solo numeri
-            faida = valutaEsprNumerisecchi_(t2, ritorno)
+            valore = valutaEsprNumerisecchi_(t2, ritorno)
             If ritorno = 0 Then Return 0
             ' Risolve la funzione precedente (se ce n'e' una)
-            risolvifunzione_(testo, p3, faida, ritorno)
+            risolvifunzione_(testo, p3, valore, ritorno)
             If ritorno = 0 Then Return 0
             ' sostituisce il lavoro fatto
-            testo = Left(testo, p3 - 1) & Str(faida) & Right(testo, Len(testo) - p4)
+            testo = Left(testo, p3 - 1) & Str(valore) & Right(testo, Len(testo) - p4)
         Next
         ritorno = controllodimensionamentomassimo_(p1 + 1, DIM003, "numero massimo di parentesi ( " & testo & " )", 1, 0)
         If ritorno = 0 Then Return 0
 
-        faida = valutaEsprNumerisecchi_(testo, ritorno)
+        valore = valutaEsprNumerisecchi_(testo, ritorno)
         If ritorno = 0 Then Return 0
-        Return faida
+        Return valore
 98:     ritorno = 0
         MsgBox("Errore sulle parentesi:" & Chr(13) & testo, MsgBoxStyle.Exclamation, "Valuta espressione")
 

@@ -148,8 +148,8 @@ Public Module CA
         ' Norm =  sforzo normale adimensionalizzato
         ' ritorno = Oper./Risult.->0 ( Errore),1 (Tutto OK)
 
-        Dim x_su_d As Double
-        Dim coeffa As Double
+        Dim epsammcls As Double
+        Dim epsammacc As Double
         ' Assegna la sezione
         SezioneRettangolareInserisci(pfd, Base, altezza, ritorno)
         If ritorno Then
@@ -159,10 +159,10 @@ Public Module CA
                 ' Allowable stresses become allowable strains: Sammcls / Ecls for concrete and
                 ' Sammacc / (Ecls * CoeffOmog) for steel, a steel modulus of 4500000 with the
                 ' defaults. Sammcls = 97.5 gives 0.000325.
-                x_su_d = Sammcls / Ecls
-                coeffa = Sammacc / (Ecls * CoeffOmog)
-                MomRot_datifissi_TA(pfd, x_su_d, coeffa, ritorno)
-                Return MomRott_sezionequalunque(pfd, Norm, x_su_d, coeffa, segno, ritorno)
+                epsammcls = Sammcls / Ecls
+                epsammacc = Sammacc / (Ecls * CoeffOmog)
+                MomRot_datifissi_TA(pfd, epsammcls, epsammacc, ritorno)
+                Return MomRott_sezionequalunque(pfd, Norm, epsammcls, epsammacc, segno, ritorno)
             End If
         End If
         ' errore
@@ -478,9 +478,9 @@ Public Module CA
         If ritorno = 0 Then Return 0
 
         'non è la sezione duale, ma quella di progetto il parametro x_su_d
-        Dim AaSez As Double = Math.Abs(Deflim) + Defuplim
-        If AaSez > NULLO Then
-            x_su_d = Math.Abs(Deflim) / AaSez
+        Dim DefTotale As Double = Math.Abs(Deflim) + Defuplim
+        If DefTotale > NULLO Then
+            x_su_d = Math.Abs(Deflim) / DefTotale
             ' If no bar lies on the side chosen by segno, x_su_d is zeroed and chirompe = 3, which
             ' also skips the classification below.
             If posizioneferrisez_(pfd, segno) = 0 Then
@@ -547,9 +547,9 @@ Public Module CA
         If ritorno = 0 Then Return 0
 
         'non è la sezione duale, ma quella di progetto il parametro x_su_d
-        Dim AaSez As Double = Defuplim + Math.Abs(Deflim)
-        If AaSez > NULLO Then
-            x_su_d = Math.Abs(Deflim) / AaSez
+        Dim DefTotale As Double = Defuplim + Math.Abs(Deflim)
+        If DefTotale > NULLO Then
+            x_su_d = Math.Abs(Deflim) / DefTotale
         Else : x_su_d = 0.0
         End If
 
