@@ -807,7 +807,7 @@ Public Class PfdEc2
         '
         ' 	    ---- Dichiarazioni variabili ----
         'Citera   - numero di iterazione
-        Dim citera, fer As INTEGER
+        Dim citera, indice As INTEGER
         Dim errassol() As Double
         Dim compar() As Double
         Dim jacinv(3, 3) As Double
@@ -820,16 +820,16 @@ Public Class PfdEc2
         For citera = 0 To MAXITERAZIONI_EC2 - 1
             ' controllo convergenza (non obbligatoria)
             If citera > 0 Then
-                For fer = 1 To 3
-                    If Math.Abs(solageori(fer) - solrea_ec2(fer)) > tolsol_ec2(fer) Then
-                        ' Marks an unmet tolerance. When all three are met, the loop leaves fer at
+                For indice = 1 To 3
+                    If Math.Abs(solageori(indice) - solrea_ec2(indice)) > tolsol_ec2(indice) Then
+                        ' Marks an unmet tolerance. When all three are met, the loop leaves indice at
                         ' 4, which the next test reads as converged.
-                        fer = -1
+                        indice = -1
                         Exit For
                     End If
-                Next fer
+                Next indice
 
-                If fer > -1 Then
+                If indice > -1 Then
                     Exit For
                 End If
             End If
